@@ -88,10 +88,10 @@ Public Class ServicesManager
     Public Shared Function StartService(ByVal svcName As String) As ReturnValue
         ' The path is keyed on the service's short Name, not its display name, with svcName
         ' placed inside single quotes.
-        Dim tmpSvcObj As String = String.Format("Win32_Service.Name='{0}'", svcName)
+        Dim svcPath As String = String.Format("Win32_Service.Name='{0}'", svcName)
         ' Building the ManagementObject does not contact WMI, so a missing service only throws
         ' once InvokeMethod runs inside the Try.
-        Using objRequestedService As ManagementObject = New ManagementObject(New ManagementPath(tmpSvcObj))
+        Using objRequestedService As ManagementObject = New ManagementObject(New ManagementPath(svcPath))
             Try
                 Dim outParams As ManagementBaseObject = objRequestedService.InvokeMethod("StartService", Nothing, Nothing)
                 ' WMI returns the code as a number; Enum.Parse maps the numeric string to the
@@ -112,8 +112,8 @@ Public Class ServicesManager
     End Function
 
     Public Shared Function StopService(ByVal svcName As String) As ReturnValue
-        Dim tmpSvcObj As String = String.Format("Win32_Service.Name='{0}'", svcName)
-        Using objRequestedService As ManagementObject = New ManagementObject(New ManagementPath(tmpSvcObj))
+        Dim svcPath As String = String.Format("Win32_Service.Name='{0}'", svcName)
+        Using objRequestedService As ManagementObject = New ManagementObject(New ManagementPath(svcPath))
             Try
                 Dim outParams As ManagementBaseObject = objRequestedService.InvokeMethod("StopService", Nothing, Nothing)
                 Return CType(System.Enum.Parse(GetType(ReturnValue), outParams("ReturnValue").ToString()), ReturnValue)
@@ -132,14 +132,14 @@ Public Class ServicesManager
         ' A State text that matches none of the cases below leaves this default, so the result
         ' is Stopped.
         Dim ssReturnValue As ServiceState = ServiceState.Stopped
-        Dim tmpReturnValue As String = String.Empty
-        Dim tmpSvcObj As String = String.Format("Win32_Service.Name='{0}'", svcName)
-        Using objRequestedService As New ManagementObject(New ManagementPath(tmpSvcObj))
+        Dim stateText As String = String.Empty
+        Dim svcPath As String = String.Format("Win32_Service.Name='{0}'", svcName)
+        Using objRequestedService As New ManagementObject(New ManagementPath(svcPath))
             Try
                 ' Reading the property fetches the object. A missing service or an empty value
                 ' throws, and that is reported as OtherError.
-                tmpReturnValue = objRequestedService.Properties("State").Value.ToString().Trim()
-                Select Case tmpReturnValue
+                stateText = objRequestedService.Properties("State").Value.ToString().Trim()
+                Select Case stateText
                     Case "Running"
                         ssReturnValue = ServiceState.Running
                     Case "Stopped"
